@@ -142,21 +142,22 @@ Public Class Graph
                             Else 'move attachment to temp folder 
                                 daEnd = eMailAttachmentPath & "TMP\" & UniqueGUID.myGUID() & RemoveUnwantedChar(attItem.Name) 'only filename without return / folder
                                 My.Computer.FileSystem.CreateDirectory(eMailAttachmentPath & "TMP")
-                                If daEnd.Contains(UCase(".TIF")) Then 'check if file format is TIF, if yes convert to PDF
+                            End If
+                            WriteToLogFile("Save correct attachment file to " & daEnd)
+                            ' ContentBytes exists only on FileAttachment, so the cast is needed to
+                            ' reach the bytes.
+                            File.WriteAllBytes(daEnd, CType(attItem, FileAttachment).ContentBytes)
+                            If DownloadOption <> "Attachments only" Then
+                                If UCase(daEnd).Contains(".TIF") Then 'check if file format is TIF, if yes convert to PDF
                                     WriteToLogFile("Try to convert TIF to PDF")
-                                    ' daEnd becomes the path returned by TIF2PDF. The write, the
-                                    ' index file and the merge list below all use that returned
-                                    ' path.
+                                    ' daEnd becomes the path returned by TIF2PDF. The index file
+                                    ' and the merge list below use that returned path.
                                     daEnd = TIF2PDF.TIF2PDF(daEnd)
                                 End If
                                 tmpattachmentFilesList.Add(daEnd) 'add filename to list of files per email (if more then one attachment type per email)
                             End If
                             ' Reset to "0" after the auto-reply step of this mail.
                             SuccessMail = "1"
-                            WriteToLogFile("Save correct attachment file to " & daEnd)
-                            ' ContentBytes exists only on FileAttachment, so the cast is needed to
-                            ' reach the bytes.
-                            File.WriteAllBytes(daEnd, CType(attItem, FileAttachment).ContentBytes)
                             CreateMailIndexFile(daEnd)
                             WriteToLogFile("Add files to list of OK attachments")
                             ' The reply list shows the original attachment name, not the cleaned
@@ -179,6 +180,11 @@ Public Class Graph
                     If DownloadOption = "" Or DownloadOption = "Attachments only" Then
                         WriteToLogFile("Downloadoption = " & DownloadOption)
                     Else
+                        MailUID = UniqueGUID.myGUID()
+                        If DownloadOption Like "email and attachments in one file (email * page)" Then
+                            My.Computer.FileSystem.CreateDirectory(eMailAttachmentPath & "TMP")
+                            TIF2PDF.Text2PDF(Regex.Replace(OutgoingSMTPbody, "<[^>]*>", ""), eMailAttachmentPath & "TMP\" & MailUID & "_BODY.pdf")
+                        End If
                         If DownloadOption = "email and attachments in one file (email first page)" Then
                             ' Index 0 puts the mail body as the first page of the merge.
                             tmpattachmentFilesList.Insert(0, eMailAttachmentPath & "TMP\" & MailUID & "_BODY.pdf") 'add mail content to collection for merging
