@@ -254,7 +254,7 @@ Public Class Graph
                                 WriteToLogFile("Delete old backupfile with subject:" & itemMessage.Subject)
                                 GraphServiceClient.Users(SharedMailboxEmail).Messages(itemMessage.Id).DeleteAsync().Wait()
                             Else
-                                WriteToLogFile("Do NOT delete old backupfile with subject:" & itemMessage.Subject & "Email Date: " & itemMessage.createdDateTime & " > " & Now.AddDays(-eMailDelOldBackupDays))
+                                WriteToLogFile("Do NOT delete old backupfile with subject:" & itemMessage.Subject & "Email Date: " & itemMessage.createdDateTime.ToString() & " > " & Now.AddDays(-eMailDelOldBackupDays))
                             End If
 
                         Next
