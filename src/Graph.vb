@@ -57,7 +57,6 @@ Public Class Graph
                 ReadyForNextRow = "1"
                 Exit Sub
             Else
-                Dim tmpattachmentFilesList As New ArrayList
                 WriteToLogFile("Get all email from " & SharedMailboxEmail)
                 If eMailfilter = "Unseen" Then 'only get unseen email
                     WriteToLogFile("emailfilter is set to 'Unseen'")
@@ -78,6 +77,7 @@ Public Class Graph
 
                 Dim MailList As List(Of Message) = ResultOBJ.Value
                 For Each mailItem As Message In MailList
+                    Dim tmpattachmentFilesList As New ArrayList
                     ' Gives the log and the auto-reply a subject text when the mail has none.
                     If mailItem.Subject = Nothing Then
                         OutgoingSMTPsubject = "Nothing"
