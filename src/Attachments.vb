@@ -73,7 +73,7 @@ Public Module TMPmove_merge
     ''' "email and attachments in one file" options, else moves each there, with its index file.
     ''' </summary>
     Public Sub MoveMerge(ByVal daOption As String, ByVal daFiles() As String)
-        If daOption Like "email and attachments in one file (email * page)" Then
+        If IsMergeOption(daOption) Then
             Dim daEnd As String = eMailAttachmentPath & UniqueGUID.myGUID() & ".pdf"
             WriteToLogFile("Merge " & daFiles.Length & " files to " & daEnd)
             Using Document As New PdfDocument
@@ -97,6 +97,11 @@ Public Module TMPmove_merge
             Next
         End If
     End Sub
+
+    ' True for "email and attachments in one file (email first page)" and "(email last page)"
+    Public Function IsMergeOption(ByVal daOption As String) As Boolean
+        Return daOption Like "email and attachments in one file (email * page)"
+    End Function
 
     ''' <summary>
     ''' Writes daFile & ".idx" with the mail's values, one "name=value" line each.

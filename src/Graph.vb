@@ -181,7 +181,7 @@ Public Class Graph
                         WriteToLogFile("Downloadoption = " & DownloadOption)
                     Else
                         MailUID = UniqueGUID.myGUID()
-                        If DownloadOption Like "email and attachments in one file (email * page)" Then
+                        If TMPmove_merge.IsMergeOption(DownloadOption) Then
                             My.Computer.FileSystem.CreateDirectory(eMailAttachmentPath & "TMP")
                             TIF2PDF.Text2PDF(Regex.Replace(OutgoingSMTPbody, "<[^>]*>", ""), eMailAttachmentPath & "TMP\" & MailUID & "_BODY.pdf")
                         End If
