@@ -129,10 +129,10 @@ Public Class Graph
                     Dim messageAttachments As List(Of Attachment) = messageAttachmentsResult.Value
                     Globals.AttacmentFileCount = messageAttachments.Count
                     For Each attItem As Attachment In messageAttachments
-                        ' InStrRev gives the 1-based position of the last dot, which as a 0-based
-                        ' Substring index starts just after it. For example, "scan.tiff" gives
-                        ' position 5, Substring(5, 3) is "tif", and UCase makes it "TIF".
-                        If eMailattachmentFile.Contains(UCase(attItem.Name.Substring(InStrRev(attItem.Name, "."), 3))) Then
+                        ' InStrRev gives the 1-based position of the last dot, and Mid takes up to 3
+                        ' characters after it. For example, "scan.tiff" gives position 5, Mid(.., 6, 3)
+                        ' is "tif", and UCase makes it "TIF". Only file attachments carry bytes to save.
+                        If TypeOf attItem Is FileAttachment AndAlso eMailattachmentFile.Contains(UCase(Mid(attItem.Name, InStrRev(attItem.Name, ".") + 1, 3))) Then
                             Dim daEnd As String 'file name with path
                             WriteToLogFile("Try downloading file: " & attItem.Name)
                             ' Here files go straight to the attachment folder. Every other option
@@ -164,7 +164,7 @@ Public Class Graph
                             ' name used on disk.
                             mailAttachmentFiles.Items.Add(New AttachmentItem(attItem.Name, AttachmentFileStatusOK))
                         Else
-                            If SaveUnknownAttachment = "1" Then
+                            If SaveUnknownAttachment = "1" AndAlso TypeOf attItem Is FileAttachment Then
                                 ' Attachment type is not accepted, save it in a different folder
                                 WriteToLogFile("Save wrong filetype to " & SaveUnknownAttachmentPath & emailProfileName & "\" & UniqueGUID.myGUID() & RemoveUnwantedChar(attItem.Name))
                                 My.Computer.FileSystem.CreateDirectory(SaveUnknownAttachmentPath & emailProfileName)

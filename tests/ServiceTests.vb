@@ -64,7 +64,9 @@ Public Class ServiceTests
     <Fact>
     Public Sub UnseenMailsAreSavedBackedUpMarkedReadMovedAndOldOnesPurged()
         Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration", "BackUpeMailOnDisk", "1")
-        Dim Messages = RunProfiles({Mail("m1", "f-inbox", False, 1, "a.pdf", "scan.tif", "b.docx"), Mail("m2", "f-inbox", False, 1), Mail("m3", "f-inbox", True, 1),
+        Dim M1 = JObject.FromObject(Mail("m1", "f-inbox", False, 1, "a.pdf", "scan.tif", "b.docx", "c.gz"))
+        M1("attachments").Last.AddAfterSelf(JObject.Parse("{'@odata.type': '#microsoft.graph.itemAttachment', 'name': 'Fwd.pdf'}"))
+        Dim Messages = RunProfiles({M1, Mail("m2", "f-inbox", False, 1), Mail("m3", "f-inbox", True, 1),
                                     Mail("old", "f-done", True, 31), Mail("new", "f-done", True, 29)}, Profile())
         For Each Id In {"m1", "m2", "new"}
             Assert.Equal("f-done True", Messages(Id)("folder").ToString() & " " & Messages(Id)("isRead").ToString())

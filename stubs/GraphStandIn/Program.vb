@@ -133,7 +133,7 @@ Module Program
             Status = 201
         ElseIf Parts.Last() = "attachments" Then
             For Each Item In Mail("attachments")
-                Item("@odata.type") = "#microsoft.graph.fileAttachment"
+                If Item("@odata.type") Is Nothing Then Item("@odata.type") = "#microsoft.graph.fileAttachment"
             Next
             Return New JObject(New JProperty("value", Mail("attachments"))).ToString()
         ElseIf Parts.Last() = "$value" Then 'the message as MIME text
