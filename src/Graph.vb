@@ -114,9 +114,10 @@ Public Class Graph
                             ' The file name is the current date as yyyyMMdd, an underscore, a new
                             ' GUID and ".eml" in a folder for the profile.
                             Dim daEnd As String = String.Format(BackUpeMailPath & emailProfileName & "\" & Format(DateTime.Now, "yyyyMMdd_") & UniqueGUID.myGUID() & ".eml")
-                            Dim DownoadStream As IO.Stream = Await GraphServiceClient.Users(SharedMailboxEmail).Messages(mailItem.Id).Content.GetAsync()
-                            Using backupFileStream As FileStream = New FileStream(daEnd, FileMode.Create)
-                                DownoadStream.CopyTo(backupFileStream)
+                            Using DownoadStream As IO.Stream = Await GraphServiceClient.Users(SharedMailboxEmail).Messages(mailItem.Id).Content.GetAsync()
+                                Using backupFileStream As FileStream = New FileStream(daEnd, FileMode.Create)
+                                    DownoadStream.CopyTo(backupFileStream)
+                                End Using
                             End Using
                             WriteToLogFile("Backup email to disk")
                         Catch ex As Exception
@@ -219,7 +220,6 @@ Public Class Graph
                         End If
                     Catch ex As Exception
                         WriteToLogFile("ERROR: " & ex.Message)
-                        ReadyForNextRow = "1"
                     End Try
 
                     'Send auto reply to sender 
