@@ -14,7 +14,7 @@ Public Module Globals
     ' Values of the mail that runs
     Public OutgoingSMTPsubject, OutgoingSMTPtoAddress, OutgoingSMTPsentdate, OutgoingSMTPbody, MailtoAddress, MailUID As String
     Public SuccessMail As String = "0"
-    Public AttacmentFileCount As Integer
+    Public AttachmentFileCount As Integer
 
     Public Const AttachmentFileStatusOK As String = "Accepted"
     Public Const AttachmentFileStatusNG As String = "Rejected"

@@ -114,9 +114,9 @@ Public Class Graph
                             ' The file name is the current date as yyyyMMdd, an underscore, a new
                             ' GUID and ".eml" in a folder for the profile.
                             Dim daEnd As String = String.Format(BackUpeMailPath & emailProfileName & "\" & Format(DateTime.Now, "yyyyMMdd_") & UniqueGUID.myGUID() & ".eml")
-                            Using DownoadStream As IO.Stream = Await GraphServiceClient.Users(SharedMailboxEmail).Messages(mailItem.Id).Content.GetAsync()
+                            Using DownloadStream As IO.Stream = Await GraphServiceClient.Users(SharedMailboxEmail).Messages(mailItem.Id).Content.GetAsync()
                                 Using backupFileStream As FileStream = New FileStream(daEnd, FileMode.Create)
-                                    DownoadStream.CopyTo(backupFileStream)
+                                    DownloadStream.CopyTo(backupFileStream)
                                 End Using
                             End Using
                             WriteToLogFile("Backup email to disk")
@@ -128,7 +128,7 @@ Public Class Graph
                     'Get the attachments of the email message
                     Dim messageAttachmentsResult = Await GraphServiceClient.Users(SharedMailboxEmail).Messages(mailItem.Id).Attachments.GetAsync()
                     Dim messageAttachments As List(Of Attachment) = messageAttachmentsResult.Value
-                    Globals.AttacmentFileCount = messageAttachments.Count
+                    Globals.AttachmentFileCount = messageAttachments.Count
                     For Each attItem As Attachment In messageAttachments
                         ' InStrRev gives the 1-based position of the last dot, and Mid takes up to 3
                         ' characters after it. For example, "scan.tiff" gives position 5, Mid(.., 6, 3)
@@ -227,7 +227,7 @@ Public Class Graph
                         WriteToLogFile("Send an autoreply")
                         ' The count includes both accepted and rejected attachments. With more
                         ' than one, the template reply lists each file with its status.
-                        If AttacmentFileCount > 1 Then
+                        If AttachmentFileCount > 1 Then
                             SendAutoReplyTemplate(mailAttachmentFiles)
                         Else
                             SendAutoReply()
