@@ -28,12 +28,12 @@ End Class
 Public Module TIF2PDF
 
     ''' <summary>
-    ''' Writes the TIF at daFile as a PDF with one page for each TIFF page, deletes the TIF and
+    ''' Writes the TIF at tifPath as a PDF with one page for each TIFF page, deletes the TIF and
     ''' returns the PDF's path.
     ''' </summary>
-    Public Function TIF2PDF(ByVal daFile As String) As String
-        Dim daEnd As String = Path.ChangeExtension(daFile, ".pdf")
-        Using Tif = Image.Load(daFile), Document As New PdfDocument
+    Public Function TIF2PDF(ByVal tifPath As String) As String
+        Dim pdfPath As String = Path.ChangeExtension(tifPath, ".pdf")
+        Using Tif = Image.Load(tifPath), Document As New PdfDocument
             For FrameIndex = 0 To Tif.Frames.Count - 1
                 Dim Png As New MemoryStream
                 Tif.Frames.CloneFrame(FrameIndex).SaveAsPng(Png)
@@ -46,22 +46,22 @@ Public Module TIF2PDF
                     End Using
                 End Using
             Next
-            Document.Save(daEnd)
+            Document.Save(pdfPath)
         End Using
-        File.Delete(daFile)
-        Return daEnd
+        File.Delete(tifPath)
+        Return pdfPath
     End Function
 
     ''' <summary>
-    ''' Writes the text on one page of a new PDF at daEnd.
+    ''' Writes the text on one page of a new PDF at pdfPath.
     ''' </summary>
-    Public Sub Text2PDF(ByVal Text As String, ByVal daEnd As String)
+    Public Sub Text2PDF(ByVal Text As String, ByVal pdfPath As String)
         Using Document As New PdfDocument
             Dim Page = Document.AddPage()
             Using Graphics = XGraphics.FromPdfPage(Page)
                 Call New XTextFormatter(Graphics).DrawString(Text, New XFont("DejaVu Sans", 11), XBrushes.Black, New XRect(50, 50, Page.Width.Point - 100, Page.Height.Point - 100))
             End Using
-            Document.Save(daEnd)
+            Document.Save(pdfPath)
         End Using
     End Sub
 End Module
@@ -69,44 +69,44 @@ End Module
 Public Module TMPmove_merge
 
     ''' <summary>
-    ''' Merges the PDFs in daFiles, in their order, into one PDF in eMailAttachmentPath for the two
+    ''' Merges the PDFs in filePaths, in their order, into one PDF in eMailAttachmentPath for the two
     ''' "email and attachments in one file" options, else moves each there, with its index file.
     ''' </summary>
-    Public Sub MoveMerge(ByVal daOption As String, ByVal daFiles() As String)
-        If IsMergeOption(daOption) Then
-            Dim daEnd As String = eMailAttachmentPath & UniqueGUID.myGUID() & ".pdf"
-            WriteToLogFile("Merge " & daFiles.Length & " files to " & daEnd)
+    Public Sub MoveMerge(ByVal optionName As String, ByVal filePaths() As String)
+        If IsMergeOption(optionName) Then
+            Dim mergedPath As String = eMailAttachmentPath & UniqueGUID.myGUID() & ".pdf"
+            WriteToLogFile("Merge " & filePaths.Length & " files to " & mergedPath)
             Using Document As New PdfDocument
-                For Each daFile In daFiles
-                    Using Part = PdfReader.Open(daFile, PdfDocumentOpenMode.Import)
+                For Each filePath In filePaths
+                    Using Part = PdfReader.Open(filePath, PdfDocumentOpenMode.Import)
                         For Each Page In Part.Pages
                             Document.AddPage(Page)
                         Next
                     End Using
-                    File.Delete(daFile)
-                    File.Delete(daFile & ".idx")
+                    File.Delete(filePath)
+                    File.Delete(filePath & ".idx")
                 Next
-                Document.Save(daEnd)
+                Document.Save(mergedPath)
             End Using
-            CreateMailIndexFile(daEnd)
+            CreateMailIndexFile(mergedPath)
         Else
-            For Each daFile In daFiles
-                WriteToLogFile("Move " & daFile & " to " & eMailAttachmentPath)
-                File.Move(daFile, eMailAttachmentPath & Path.GetFileName(daFile))
-                File.Move(daFile & ".idx", eMailAttachmentPath & Path.GetFileName(daFile) & ".idx")
+            For Each filePath In filePaths
+                WriteToLogFile("Move " & filePath & " to " & eMailAttachmentPath)
+                File.Move(filePath, eMailAttachmentPath & Path.GetFileName(filePath))
+                File.Move(filePath & ".idx", eMailAttachmentPath & Path.GetFileName(filePath) & ".idx")
             Next
         End If
     End Sub
 
     ' True for "email and attachments in one file (email first page)" and "(email last page)"
-    Public Function IsMergeOption(ByVal daOption As String) As Boolean
-        Return daOption Like "email and attachments in one file (email * page)"
+    Public Function IsMergeOption(ByVal optionName As String) As Boolean
+        Return optionName Like "email and attachments in one file (email * page)"
     End Function
 
     ''' <summary>
-    ''' Writes daFile & ".idx" with the mail's values, one "name=value" line each.
+    ''' Writes filePath & ".idx" with the mail's values, one "name=value" line each.
     ''' </summary>
-    Public Sub CreateMailIndexFile(ByVal daFile As String)
-        File.WriteAllLines(daFile & ".idx", {"From=" & OutgoingSMTPtoAddress, "To=" & MailtoAddress, "Subject=" & OutgoingSMTPsubject, "Sent=" & OutgoingSMTPsentdate, "Profile=" & emailProfileName})
+    Public Sub CreateMailIndexFile(ByVal filePath As String)
+        File.WriteAllLines(filePath & ".idx", {"From=" & OutgoingSMTPtoAddress, "To=" & MailtoAddress, "Subject=" & OutgoingSMTPsubject, "Sent=" & OutgoingSMTPsentdate, "Profile=" & emailProfileName})
     End Sub
 End Module

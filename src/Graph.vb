@@ -31,13 +31,13 @@ Public Class Graph
     ''' an empty string.
     ''' </summary>
     Public Shared Function RemoveUnwantedChar(ByVal strIn As String) As String
-        Dim daReturn As String
+        Dim result As String
         Try
-            daReturn = Regex.Replace(strIn, "[^\w\.@-]", "")
+            result = Regex.Replace(strIn, "[^\w\.@-]", "")
         Catch e As RegexMatchTimeoutException
-            daReturn = String.Empty
+            result = String.Empty
         End Try
-        Return daReturn
+        Return result
     End Function
 
     ''' <summary>
@@ -113,9 +113,9 @@ Public Class Graph
                             My.Computer.FileSystem.CreateDirectory(BackUpeMailPath & emailProfileName)
                             ' The file name is the current date as yyyyMMdd, an underscore, a new
                             ' GUID and ".eml" in a folder for the profile.
-                            Dim daEnd As String = String.Format(BackUpeMailPath & emailProfileName & "\" & Format(DateTime.Now, "yyyyMMdd_") & UniqueGUID.myGUID() & ".eml")
+                            Dim filePath As String = String.Format(BackUpeMailPath & emailProfileName & "\" & Format(DateTime.Now, "yyyyMMdd_") & UniqueGUID.myGUID() & ".eml")
                             Using DownloadStream As IO.Stream = Await GraphServiceClient.Users(SharedMailboxEmail).Messages(mailItem.Id).Content.GetAsync()
-                                Using backupFileStream As FileStream = New FileStream(daEnd, FileMode.Create)
+                                Using backupFileStream As FileStream = New FileStream(filePath, FileMode.Create)
                                     DownloadStream.CopyTo(backupFileStream)
                                 End Using
                             End Using
@@ -134,32 +134,32 @@ Public Class Graph
                         ' characters after it. For example, "scan.tiff" gives position 5, Mid(.., 6, 3)
                         ' is "tif", and UCase makes it "TIF". Only file attachments carry bytes to save.
                         If TypeOf attItem Is FileAttachment AndAlso eMailattachmentFile.Contains(UCase(Mid(attItem.Name, InStrRev(attItem.Name, ".") + 1, 3))) Then
-                            Dim daEnd As String 'file name with path
+                            Dim filePath As String 'file name with path
                             WriteToLogFile("Try downloading file: " & attItem.Name)
                             ' Here files go straight to the attachment folder. Every other option
                             ' stages them in TMP for TMPmove_merge.
                             If DownloadOption = "Attachments only" Then
-                                daEnd = eMailAttachmentPath & UniqueGUID.myGUID() & RemoveUnwantedChar(attItem.Name)
+                                filePath = eMailAttachmentPath & UniqueGUID.myGUID() & RemoveUnwantedChar(attItem.Name)
                             Else 'move attachment to temp folder 
-                                daEnd = eMailAttachmentPath & "TMP\" & UniqueGUID.myGUID() & RemoveUnwantedChar(attItem.Name) 'only filename without return / folder
+                                filePath = eMailAttachmentPath & "TMP\" & UniqueGUID.myGUID() & RemoveUnwantedChar(attItem.Name) 'only filename without return / folder
                                 My.Computer.FileSystem.CreateDirectory(eMailAttachmentPath & "TMP")
                             End If
-                            WriteToLogFile("Save correct attachment file to " & daEnd)
+                            WriteToLogFile("Save correct attachment file to " & filePath)
                             ' ContentBytes exists only on FileAttachment, so the cast is needed to
                             ' reach the bytes.
-                            File.WriteAllBytes(daEnd, CType(attItem, FileAttachment).ContentBytes)
+                            File.WriteAllBytes(filePath, CType(attItem, FileAttachment).ContentBytes)
                             If DownloadOption <> "Attachments only" Then
-                                If UCase(daEnd).Contains(".TIF") Then 'check if file format is TIF, if yes convert to PDF
+                                If UCase(filePath).Contains(".TIF") Then 'check if file format is TIF, if yes convert to PDF
                                     WriteToLogFile("Try to convert TIF to PDF")
-                                    ' daEnd becomes the path returned by TIF2PDF. The index file
+                                    ' filePath becomes the path returned by TIF2PDF. The index file
                                     ' and the merge list below use that returned path.
-                                    daEnd = TIF2PDF.TIF2PDF(daEnd)
+                                    filePath = TIF2PDF.TIF2PDF(filePath)
                                 End If
-                                tmpattachmentFilesList.Add(daEnd) 'add filename to list of files per email (if more then one attachment type per email)
+                                tmpattachmentFilesList.Add(filePath) 'add filename to list of files per email (if more then one attachment type per email)
                             End If
                             ' Reset to "0" after the auto-reply step of this mail.
                             SuccessMail = "1"
-                            CreateMailIndexFile(daEnd)
+                            CreateMailIndexFile(filePath)
                             WriteToLogFile("Add files to list of OK attachments")
                             ' The reply list shows the original attachment name, not the cleaned
                             ' name used on disk.
