@@ -93,9 +93,9 @@ Public Class Graph
                     OutgoingSMTPsentdate = mailItem.SentDateTime.ToString()
 
                     ' MailtoAddress keeps the last recipient in the list.
-                    For Each mailtoFrom As Recipient In mailItem.ToRecipients
-                        WriteToLogFile("To: " & mailtoFrom.EmailAddress.Address.ToString())
-                        MailtoAddress = mailtoFrom.EmailAddress.Address
+                    For Each toRecipient As Recipient In mailItem.ToRecipients
+                        WriteToLogFile("To: " & toRecipient.EmailAddress.Address.ToString())
+                        MailtoAddress = toRecipient.EmailAddress.Address
                     Next
 
                     WriteToLogFile("Try to get bodytext")
@@ -245,11 +245,11 @@ Public Class Graph
                     ' Runs when no purge date is set or the stored date is before today.
                     If DelBackupFilesDateTime = Nothing Or DelBackupFilesDateTime < Now.Date Then
                         WriteToLogFile("Delete from backup folder: " & emailDeleteMoveBox)
-                        Dim resultJSON As Object = GraphServiceClient.Users(SharedMailboxEmail).MailFolders(EmailMoveToFolder).Messages.GetAsync().Result
-                        For Each itemMessage In resultJSON.Value
+                        Dim backupMessagesResult As Object = GraphServiceClient.Users(SharedMailboxEmail).MailFolders(EmailMoveToFolder).Messages.GetAsync().Result
+                        For Each itemMessage In backupMessagesResult.Value
                             ' For example, with eMailDelOldBackupDays = 30, messages created more
                             ' than 30 days before the current time are deleted. The members are
-                            ' resolved late-bound, because resultJSON is an Object.
+                            ' resolved late-bound, because backupMessagesResult is an Object.
                             If itemMessage.createdDateTime < Now.AddDays(-eMailDelOldBackupDays) Then
                                 WriteToLogFile("Delete old backupfile with subject:" & itemMessage.Subject)
                                 GraphServiceClient.Users(SharedMailboxEmail).Messages(itemMessage.Id).DeleteAsync().Wait()
