@@ -16,11 +16,8 @@ Public Class Graph
     ''' this class uses instead of the return value.
     ''' </summary>
     Private Shared Function BuildGraphClient()
-        Dim TenantId As String = eMailServer
-        Dim ClientId As String = eMailUsername
-        Dim ClientSecret As String = eMailPassword
         Dim SecretCredential = New ClientSecretCredential(
-        TenantId, ClientId, ClientSecret)
+        eMailServer, eMailUsername, eMailPassword)
         GraphServiceClient = New GraphServiceClient(New AzureIdentityAuthenticationProvider(SecretCredential))
         Return GraphServiceClient
     End Function
@@ -113,9 +110,9 @@ Public Class Graph
                             My.Computer.FileSystem.CreateDirectory(BackUpeMailPath & emailProfileName)
                             ' The file name is the current date as yyyyMMdd, an underscore, a new
                             ' GUID and ".eml" in a folder for the profile.
-                            Dim filePath As String = String.Format(BackUpeMailPath & emailProfileName & "\" & Format(DateTime.Now, "yyyyMMdd_") & UniqueGUID.myGUID() & ".eml")
+                            Dim filePath As String = BackUpeMailPath & emailProfileName & "\" & Format(DateTime.Now, "yyyyMMdd_") & UniqueGUID.myGUID() & ".eml"
                             Using DownloadStream As IO.Stream = Await GraphServiceClient.Users(SharedMailboxEmail).Messages(mailItem.Id).Content.GetAsync()
-                                Using backupFileStream As FileStream = New FileStream(filePath, FileMode.Create)
+                                Using backupFileStream As New FileStream(filePath, FileMode.Create)
                                     DownloadStream.CopyTo(backupFileStream)
                                 End Using
                             End Using
@@ -128,7 +125,7 @@ Public Class Graph
                     'Get the attachments of the email message
                     Dim messageAttachmentsResult = Await GraphServiceClient.Users(SharedMailboxEmail).Messages(mailItem.Id).Attachments.GetAsync()
                     Dim messageAttachments As List(Of Attachment) = messageAttachmentsResult.Value
-                    Globals.AttachmentFileCount = messageAttachments.Count
+                    AttachmentFileCount = messageAttachments.Count
                     For Each attItem As Attachment In messageAttachments
                         ' InStrRev gives the 1-based position of the last dot, and Mid takes up to 3
                         ' characters after it. For example, "scan.tiff" gives position 5, Mid(.., 6, 3)
